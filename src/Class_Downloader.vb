@@ -42,10 +42,11 @@ Public Class Class_Downloader
         SyncLock Downloads
             ' Segments are appended strictly in order, up to the first one that is not ready yet.
             Do While Downloads.ContainsKey(Merge_Index + 1)
+                Dim Downloaded As Task(Of Boolean) = Downloads(Merge_Index + 1)
                 Dim File_Name As String = Segment_File(Merge_Index + 1)
-                If Not Downloads(Merge_Index + 1).IsCompleted OrElse Downloads(Merge_Index + 1).Result AndAlso DateiInBenutzung(File_Name) Then Exit Do
+                If Not Downloaded.IsCompleted OrElse Downloaded.Result AndAlso DateiInBenutzung(File_Name) Then Exit Do
                 ' A segment whose download failed is passed over.
-                If Downloads(Merge_Index + 1).Result Then
+                If Downloaded.Result Then
                     Using Output As New FileStream(Output_File, FileMode.Append), Segment As FileStream = File.OpenRead(File_Name)
                         Segment.CopyTo(Output)
                     End Using
