@@ -3,7 +3,8 @@
 Public Class Live
     Implements IDisposable
     Public ReadOnly Folder As String = Directory.CreateTempSubdirectory("crstreamrec").FullName
-    Public ReadOnly Requests As New Text.StringBuilder
+    ' What the stand-in printed, a line each, filled on its reader thread.
+    Public ReadOnly Requests As New Concurrent.ConcurrentQueue(Of String)
     Private ReadOnly Port As Integer
     Private ReadOnly Server As Process
 
@@ -15,13 +16,9 @@ Public Class Live
         Port = CType(Free.LocalEndpoint, Net.IPEndPoint).Port
         Free.Stop()
         Server = Start("LiveStream.dll", Port.ToString, Path.Combine(Folder, "streams"))
-        AddHandler Server.OutputDataReceived, Sub(s, e)
-                                                  SyncLock Requests
-                                                      Requests.AppendLine(e.Data)
-                                                  End SyncLock
-                                              End Sub
+        AddHandler Server.OutputDataReceived, Sub(s, e) Requests.Enqueue(e.Data)
         Server.BeginOutputReadLine()
-        Threading.SpinWait.SpinUntil(Function() Requests.ToString.Contains("Listening"), 10000)
+        Threading.SpinWait.SpinUntil(Function() Requests.Any(Function(Line) Line?.StartsWith("Listening")), 10000)
     End Sub
 
     ' Segment files that hold their own name, such as "video/s1.ts".

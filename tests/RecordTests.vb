@@ -29,7 +29,7 @@ Public Class RecordTests
             Dim Run = Site.Record("-File:rec.ts", "-M3U8:" & Site.Url("video/"), "-Squence:{0}.m3u8")
             Assert.Contains("Squence: {0}.m3u8", Run.Output)
             Assert.Equal("video/s1.ts;video/s2.ts;video/s3.ts;video/s4.ts;", Site.Recorded("rec.ts"))
-            Assert.Matches("/video/[1-9][0-9]*\.m3u8", Site.Requests.ToString)
+            Assert.Matches("/video/[1-9][0-9]*\.m3u8", String.Join(vbLf, Site.Requests))
         End Using
     End Sub
 
