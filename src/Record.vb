@@ -157,12 +157,12 @@ Public Class Record
                     Dim x_file As String = item.Replace("#EXT-X-MAP:URI=", "").Replace("""", "")
                     Files.Add(IIf(x_file.StartsWith("http"), x_file, Pri_Channel_TS & x_file))
                 End If
-                If item.StartsWith("http") Or item.StartsWith("media") Or item.IndexOf(".ts") > -1 Or item.IndexOf(".pts") > -1 And Not item.StartsWith("#EXT-X-") Then
-                    Dim x_m3u8 As String = item.Replace(vbCrLf, "")
+                If (item.StartsWith("http") Or item.StartsWith("media") Or item.IndexOf(".ts") > -1 Or item.IndexOf(".pts") > -1) And Not item.StartsWith("#EXT-X-") Then
+                    Dim x_m3u8 As String = item.Replace(vbCr, "")
                     If x_m3u8.IndexOf("&nc=") > -1 Then
-                        x_m3u8 = x_m3u8.Substring(0, x_m3u8.IndexOf("&nc=") - 1)
+                        x_m3u8 = x_m3u8.Substring(0, x_m3u8.IndexOf("&nc="))
                     End If
-                    ' For a tag line holding URI="...", keep the text between the first URI=" and
+                    ' For a line holding URI="...", keep the text between the first URI=" and
                     ' the last quote.
                     If x_m3u8.IndexOf("URI=""") > 0 Then
                         x_m3u8 = x_m3u8.Substring(x_m3u8.IndexOf("URI=""") + 5, x_m3u8.LastIndexOf("""") - (x_m3u8.IndexOf("URI=""") + 5))
@@ -199,7 +199,7 @@ Public Class Record
     Private Sub Audio_Get()
         Try
             ' An empty audio address skips audio polling.
-            If Pri_Channel_Audio.Length = 0 Then Exit Sub
+            If String.IsNullOrEmpty(Pri_Channel_Audio) Then Exit Sub
             Dim x_x As String() = VParse.GetPOST(Pri_Channel_Audio, "").Result.Split(vbLf)
             Dim ADfiles As New List(Of String)
             For Each item As String In x_x
@@ -207,10 +207,10 @@ Public Class Record
                     Dim x_file As String = item.Replace("#EXT-X-MAP:URI=", "").Replace("""", "")
                     ADfiles.Add(IIf(x_file.StartsWith("http"), x_file, Pri_Channel_TS & x_file))
                 End If
-                If item.StartsWith("http") Or item.StartsWith("media") Or item.IndexOf(".ts") > -1 Or item.IndexOf(".pts") > -1 And Not item.StartsWith("#EXT-X-") Then
-                    Dim x_m3u8 As String = item
+                If (item.StartsWith("http") Or item.StartsWith("media") Or item.IndexOf(".ts") > -1 Or item.IndexOf(".pts") > -1) And Not item.StartsWith("#EXT-X-") Then
+                    Dim x_m3u8 As String = item.Replace(vbCr, "")
                     If x_m3u8.IndexOf("&nc=") > -1 Then
-                        x_m3u8 = x_m3u8.Substring(0, x_m3u8.IndexOf("&nc=") - 1)
+                        x_m3u8 = x_m3u8.Substring(0, x_m3u8.IndexOf("&nc="))
                     End If
                     If x_m3u8.IndexOf("URI=""") > 0 Then
                         x_m3u8 = x_m3u8.Substring(x_m3u8.IndexOf("URI=""") + 5, x_m3u8.LastIndexOf("""") - (x_m3u8.IndexOf("URI=""") + 5))

@@ -2,7 +2,8 @@
 ' Usage: LiveStream <port> <folder>. Each subfolder F of <folder> is one live stream: its files, sorted
 ' by name, are its segments (init.* is its init segment), and from the start one more segment is
 ' published each second. /F.m3u8 or /F/<anything>.m3u8 answers F's live playlist with the last 3
-' segments published, empty once 3 s have passed after the last one; /F/<file> answers the file.
+' segments published, each with "&nc=" and the seconds since the start appended, empty once 3 s
+' have passed after the last one; /F/<file> answers the file.
 Module Program
     Sub Main(args As String())
         Dim Listener As New Net.HttpListener
@@ -44,7 +45,8 @@ Module Program
         If Init IsNot Nothing AndAlso First < Published Then Lines.Add("#EXT-X-MAP:URI=""" & Stream & "/" & Init & """")
         For i As Integer = First To Published - 1
             Lines.Add("#EXTINF:1.0,")
-            Lines.Add(Stream & "/" & Files(i))
+            ' The site adds a no-cache parameter that changes every second; the recorder cuts it off.
+            Lines.Add(Stream & "/" & Files(i) & "&nc=" & CInt(Math.Floor(Seconds)))
         Next
         Return String.Join(vbLf, Lines)
     End Function
