@@ -120,12 +120,12 @@ Public Class Record
     End Sub
     Private Sub M3U8_Get()
         Try
-            Dim x_x As String()
+            Dim x_lines As String()
             If Pri_Sequence?.Length > 0 Then
                 ' Pri_Sequence is a format string for Sequenz_ID, so it should contain "{0}".
                 Error_Message(Nothing, "M3U8_Get " & Pro_Channel_M3U8 & String.Format(Pri_Sequence, Sequenz_ID))
-                x_x = VParse.GetPOST(Pro_Channel_M3U8 & String.Format(Pri_Sequence, Sequenz_ID), Nothing).Result.Split(vbLf)
-                For Each item In x_x
+                x_lines = VParse.GetPOST(Pro_Channel_M3U8 & String.Format(Pri_Sequence, Sequenz_ID), Nothing).Result.Split(vbLf)
+                For Each item In x_lines
                     If item?.StartsWith("#EXT-X-MEDIA-SEQUENCE:") Then
                         ' The tag "#EXT-X-MEDIA-SEQUENCE:" is 22 characters long; a value that is
                         ' not a number throws and is logged by the outer Catch.
@@ -137,20 +137,20 @@ Public Class Record
                             Exit For
                         End If
                         Sequenz_ID = x_Sequenz_ID + 2
-                        x_x = VParse.GetPOST(Pro_Channel_M3U8 & String.Format(Pri_Sequence, Sequenz_ID), Nothing).Result.Split(vbLf)
+                        x_lines = VParse.GetPOST(Pro_Channel_M3U8 & String.Format(Pri_Sequence, Sequenz_ID), Nothing).Result.Split(vbLf)
                         Exit For
                     End If
                 Next
             Else
                 Error_Message(Nothing, "M3U8_Get " & Pro_Channel_M3U8)
-                x_x = VParse.GetPOST(Pro_Channel_M3U8, Nothing).Result.Split(vbLf)
+                x_lines = VParse.GetPOST(Pro_Channel_M3U8, Nothing).Result.Split(vbLf)
                 ' A reply with fewer than two lines is fetched again with HTML_Load.
-                If x_x.Count < 2 Then
-                    x_x = VParse.HTML_Load(Pro_Channel_M3U8, True).Result.Split(vbLf)
+                If x_lines.Count < 2 Then
+                    x_lines = VParse.HTML_Load(Pro_Channel_M3U8, True).Result.Split(vbLf)
                 End If
             End If
             Dim Files As New List(Of String)
-            For Each item As String In x_x
+            For Each item As String In x_lines
                 ' The init segment from #EXT-X-MAP is added only as the first entry and only while
                 ' CD's URL_Index is 0.
                 If Files?.Count = 0 And CD?.URL_Index = 0 And item?.StartsWith("#EXT-X-MAP:URI=") Then
@@ -200,9 +200,9 @@ Public Class Record
         Try
             ' An empty audio address skips audio polling.
             If String.IsNullOrEmpty(Pri_Channel_Audio) Then Exit Sub
-            Dim x_x As String() = VParse.GetPOST(Pri_Channel_Audio, "").Result.Split(vbLf)
+            Dim x_lines As String() = VParse.GetPOST(Pri_Channel_Audio, "").Result.Split(vbLf)
             Dim ADfiles As New List(Of String)
-            For Each item As String In x_x
+            For Each item As String In x_lines
                 If (ADfiles.Count = 0 AndAlso AD.URL_Index = 0) And item.StartsWith("#EXT-X-MAP:URI=") Then
                     Dim x_file As String = item.Replace("#EXT-X-MAP:URI=", "").Replace("""", "")
                     ADfiles.Add(IIf(x_file.StartsWith("http"), x_file, Pri_Channel_TS & x_file))
