@@ -62,10 +62,10 @@ Public Class Record
                     If item.StartsWith("-Convert") Then
                         ' Only the exact text "True" turns this on; anything else, including
                         ' "true", gives False.
-                        Pri_Convert = IIf(item.Replace("-Convert:", "").Trim = "True", True, False)
+                        Pri_Convert = item.Replace("-Convert:", "").Trim = "True"
                     End If
                     If item.StartsWith("-Debug") Then
-                        Pri_Debug = IIf(item.Replace("-Debug:", "").Trim = "True", True, False)
+                        Pri_Debug = item.Replace("-Debug:", "").Trim = "True"
                     End If
                     If item.StartsWith("-Squence") Then
                         Pri_Sequence = item.Replace("-Squence:", "").Trim
