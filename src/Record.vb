@@ -94,7 +94,7 @@ Public Class Record
                 End If
                 CD = New Class_Downloader(Pri_Data, "Video") With {.Pri_Debug = Pri_Debug, .Output_File = Pri_Data & "\" & Pri_Channel_File}
             Catch ex As Exception
-                Error_Message(ex, "SL_New Start Downloader Error File: " & Pri_Data.ToString & "\" & Pri_Channel_File.ToString)
+                Error_Message(ex, "SL_New Start Downloader Error File: " & Pri_Data & "\" & Pri_Channel_File)
             End Try
             ' A first fetch runs before the timers start, so recording does not wait for the first
             ' 2 s tick.
